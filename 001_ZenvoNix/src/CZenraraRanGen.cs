@@ -103,7 +103,7 @@ namespace ZenvoNix
             if(n==1) {
                 n1 = 1;
             } else {
-                n1 = 0;
+                n1 = n*(n+1)/2;
                 i1 = 0;
                 m = 1;
                 for (i = 1; i < n; i++) {

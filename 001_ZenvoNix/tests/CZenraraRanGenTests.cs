@@ -46,6 +46,10 @@ public class CZenraraRanGenTests
         Assert.Equal(0, generator.SpecifyPopulation(new double[] { 4, 2, 3, 1, 0.5, 2 }, new double[] { 1, 2, 3 }));
         Assert.Equal(Math.Sqrt(14), generator.SqrDeterminant(), 12);
 
+        // A first pivot below eps is skipped; the last diagonal still gets its square root.
+        Assert.Equal(0, generator.SpecifyPopulation(new double[] { 1e-16, 0, 4 }));
+        Assert.Equal(2e-16, generator.SqrDeterminant());
+
         Assert.NotEqual(0, generator.SpecifyPopulation(new double[] { 4, 2, 3, 1 }));
     }
 
