@@ -35,14 +35,14 @@ namespace Sweeper
             int idx;
             int rowstart;
             int temp;
-            int output;
+            int column;
             int row;
             int r;
             double scale;
             double abscale;
             int q;
-            int col;
-            int sweep_ret = 0;
+            int pivot;
+            int skipped = 0;
             //
             // Make sure workspace is at least 'n' long
             //
@@ -56,20 +56,20 @@ namespace Sweeper
             {
                 row = list[q];
                 rowstart = row * n;
-                col = rowstart + row;
+                pivot = rowstart + row;
                 // A pivot with magnitude under eps is skipped, not swept, and counted in the
                 // return value; det then omits that factor, so det is the product of only the
                 // pivots actually swept.
-                if (Math.Abs(c[col]) < eps)
+                if (Math.Abs(c[pivot]) < eps)
                 {
-                    sweep_ret = sweep_ret + 1;
+                    skipped = skipped + 1;
                     continue;
                 }
                 // det is reset to 1 on every sweep1 call, so after MakeComplete it holds the
                 // product of the observed-variable pivots taken in the order they were swept, e.g.
                 // pivots 4 then 0.5 give det 2.
-                det *= c[col];
-                scale = 1.0 / c[col];
+                det *= c[pivot];
+                scale = 1.0 / c[pivot];
                 // Scaling by the absolute value keeps the sign of the original pivot row and
                 // column entries; a negative pivot would therefore not flip their signs.
                 abscale = Math.Abs(scale);
@@ -94,16 +94,15 @@ namespace Sweeper
                         //   read traditional column vector for row=idx+row.col
                         //   and put working row row.col into vwork
                         //   After that, it's just dot products
-                        
-                        vwork = Workspace;
+
                         // dprod uses the copied entry vwork[r], i.e. c[row, r] before the sweep,
                         // which by symmetry stands for c[r, row]; this relies on c being a full
                         // symmetric matrix.
                         double dprod = vwork[r] * scale;
-                        output = 0;
+                        column = 0;
                         do
                         {
-                            if (output == row)
+                            if (column == row)
                             {
                                 // The pivot column entry of a non-pivot row is scaled rather than
                                 // updated; it is later the coefficient used to predict row r from
@@ -114,12 +113,12 @@ namespace Sweeper
                             else
                             {
                                 //    c[row.col] = c[row.col] - vwork.row*(col)
-                                c[idx] = c[idx] - vwork[output] * dprod;
+                                c[idx] = c[idx] - vwork[column] * dprod;
                                 idx = idx + 1;
                             }
-                            output++;
+                            column++;
                         }
-                        while (output < n);
+                        while (column < n);
                     }
                     else
                     {
@@ -137,9 +136,9 @@ namespace Sweeper
                 // The pivot's own diagonal becomes -1/pivot; together with the row and column
                 // scaled by |1/pivot| this is the swept form that the imputation in MakeComplete
                 // reads regression coefficients from.
-                c[col] = -scale;
+                c[pivot] = -scale;
             }
-            return sweep_ret;
+            return skipped;
         }
         private int MakePattern(int key, double[] x)
         {
@@ -147,28 +146,13 @@ namespace Sweeper
             int col;
             int temp;
             bool flag;
-            bool[] xstatus;
-            bool oldstatus;
-            int newstatus;
-            int temp2;
-            double[] sweepx;
-            double[] cc;
-            int make_pattern_ret = 0;
             if (key == 1) // X-matrix has been set on call
             {
                 for (col = 0; col < NVariables; col++)
                 {
                     // A value is missing only when it exactly equals MissingValueCode; a NaN code
                     // never matches, since NaN compares unequal to itself.
-                    if (x[col] == MissingValueCode)
-                    {
-                        newstatus = 1;
-                    }
-                    else
-                    {
-                        newstatus = 0;
-                    }
-                    ValueIsMissing[col] = (newstatus != 0);
+                    ValueIsMissing[col] = x[col] == MissingValueCode;
                 }
             }
             else
@@ -189,21 +173,10 @@ namespace Sweeper
                         flag = false;
                         for (col = 0; col < NVariables; col++)
                         {
-                            if (x[col] == MissingValueCode)
-                            {
-                                temp2 = 1;
-                            }
-                            else
-                            {
-                                temp2 = 0;
-                            }
-                            xstatus = ValueIsMissing;
-                            oldstatus = xstatus[col];
-                            if (temp2 != ((oldstatus) ? 1 : 0))
+                            if ((x[col] == MissingValueCode) != ValueIsMissing[col])
                             {
                                 flag = true;
-                                newstatus = ((!(oldstatus)) ? 1 : 0);
-                                xstatus[col] = (newstatus != 0);
+                                ValueIsMissing[col] = !ValueIsMissing[col];
                             }
                         }
                         //
@@ -232,9 +205,8 @@ namespace Sweeper
                 }
             }
             NObserved = p;
-            temp = NVariables;
-            NUnobserved = temp - p;
-            for (col = 0; col < temp; col++)
+            NUnobserved = NVariables - p;
+            for (col = 0; col < NVariables; col++)
             {
                 if (ValueIsMissing[col])
                 {
@@ -246,24 +218,18 @@ namespace Sweeper
             //  Copy original covariances to new matrix
             //
             temp = 0;
-            temp2 = NVariables;
-            cc = OriginalCovariances;
-            sweepx = SweptMatrix;
             // The sweep starts every time from a fresh copy, since sweeping is applied in place
             // and OriginalCovariances must stay unswept.
-            while (temp < temp2 * temp2)
+            while (temp < NVariables * NVariables)
             {
-                sweepx[temp] = cc[temp];
+                SweptMatrix[temp] = OriginalCovariances[temp];
                 temp = temp + 1;
-                temp2 = NVariables;
             }
             //
             // Now sweep on missing values
             //
 
-            make_pattern_ret = sweep1(NVariables, SweptMatrix, NObserved, VariableList);
-
-            return make_pattern_ret;
+            return sweep1(NVariables, SweptMatrix, NObserved, VariableList);
         }
         /// <summary>
         /// covariances is read row by row as a lower triangle of n*(n+1)/2 entries, e.g. n=3 gives
@@ -282,72 +248,55 @@ namespace Sweeper
             // mirrored entry)
             //
             MissingValueCode = xMissingValueCode;
-            int targetcount;
-            int cc;
-            int borderval;
-            int length;
-            int loopstart;
-            double tempval;
-            double[] workcovars;
-            int irow;
+            int packed;
+            int row;
+            int rowstart;
+            int mirror;
+            int col;
             NVariables = n;
-            int temp3;
-            int loopend;
-            temp3 = n * n;
-            workcovars = new double[temp3];
-            OriginalCovariances = workcovars;
-            targetcount = 0;
-            cc = 0;
+            OriginalCovariances = new double[n * n];
+            packed = 0;
+            row = 0;
             if (0 < n)
             {
-                borderval = 0;
+                rowstart = 0;
                 do
                 {
-                    irow = 0;
-                    if (0 < (cc + 1))
+                    col = 0;
+                    mirror = row;
+                    do
                     {
-                        length = cc;
-                        do
-                        {
-                            // Each triangle entry is written to both (cc, irow) and its mirror
-                            // (irow, cc), so the stored matrix is fully symmetric as sweep1
-                            // requires.
-                            workcovars[borderval + irow] = (covariances[targetcount]);
-                            workcovars[length] = (covariances[targetcount]);
-                            targetcount = targetcount + 1;
-                            irow = irow + 1;
-                            length = n + length;
-                            loopend = cc + 1;
-                        }
-                        while (irow < loopend);
+                        // Each triangle entry is written to both (row, col) and its mirror
+                        // (col, row), so the stored matrix is fully symmetric as sweep1
+                        // requires.
+                        OriginalCovariances[rowstart + col] = covariances[packed];
+                        OriginalCovariances[mirror] = covariances[packed];
+                        packed = packed + 1;
+                        col = col + 1;
+                        mirror = n + mirror;
                     }
-                    cc = cc + 1;
-                    borderval = n + borderval;
+                    while (col <= row);
+                    row = row + 1;
+                    rowstart = n + rowstart;
                 }
-                while (cc < n);
+                while (row < n);
             }
-            
-            workcovars = new double[n];
-            OriginalMeans = workcovars;
-            loopstart = 0;
-            cc = n;
-            if (0 < cc)
+
+            OriginalMeans = new double[n];
+            col = 0;
+            if (0 < n)
             {
                 do
                 {
-                    tempval = means[loopstart];
-                    workcovars[loopstart] = (tempval);
-                    loopstart = loopstart + 1;
-                    cc = n;
+                    OriginalMeans[col] = means[col];
+                    col = col + 1;
                 }
-                while (loopstart < cc);
+                while (col < n);
             }
 
-            workcovars = new double[temp3];
-            SweptMatrix = workcovars;
+            SweptMatrix = new double[n * n];
 
-            workcovars = new double[n];
-            DeviationScores = workcovars;
+            DeviationScores = new double[n];
 
             ValueIsMissing = new bool[n];
 
@@ -360,30 +309,24 @@ namespace Sweeper
         /// </summary>
         public void ResidualCov(double[] rcov)
         {
-            int required, col;
-            int col2, numobs, idx;
-            required = 0;
+            int packed, col;
+            int col2, idx;
+            packed = 0;
             col = 0;
             if (0 < NUnobserved)
             {
                 do
                 {
                     col2 = 0;
-                    if (0 < (col + 1))
+                    do
                     {
-                        int[] varlist = VariableList;
-                        double[] covs = SweptMatrix;
-                        do
-                        {
-                            numobs = NObserved;
-                            idx = varlist[numobs + col] * NVariables
-                                    + varlist[numobs + col2];
-                            rcov[required] = (covs[idx]);
-                            required = required + 1;
-                            col2 = col2 + 1;
-                        }
-                        while (col2 <= col);
+                        idx = VariableList[NObserved + col] * NVariables
+                                + VariableList[NObserved + col2];
+                        rcov[packed] = SweptMatrix[idx];
+                        packed = packed + 1;
+                        col2 = col2 + 1;
                     }
+                    while (col2 <= col);
                     col = col + 1;
                 }
                 while (col < NUnobserved);
@@ -406,28 +349,23 @@ namespace Sweeper
             //        lock may be necessary if it is used on a shared SweptMatrix.
             // 
             //
-            int col, col2, iscomplete, numobs, unobs;
-            int colindex, dopoint, row;
-            double sumprod, valueval;
-            int[] varlist;
-            double[] meanvalue, productynb;
+            int col, skipped, unobs;
+            int rowstart, observed, row;
+            double sumprod;
             // Mode 1 always rebuilds the pattern and resweeps, so each call costs a full sweep
             // even if the pattern repeats.
-            iscomplete = MakePattern(1, x);
+            skipped = MakePattern(1, x);
             col = 0;
             if (0 < NVariables)
             {
-                double[] devscores = DeviationScores;
-                meanvalue = OriginalMeans;
-                bool[] missflag = ValueIsMissing;
                 do
                 {
                     // Deviations are only refreshed for observed variables; entries for missing
                     // ones keep old values but are never read, since the prediction loop sums only
                     // over observed indices.
-                    if (!(missflag[col]))
+                    if (!(ValueIsMissing[col]))
                     {
-                        devscores[col] = (x[col] - meanvalue[col]);
+                        DeviationScores[col] = x[col] - OriginalMeans[col];
                     }
                     col = col + 1;
                 }
@@ -439,40 +377,33 @@ namespace Sweeper
             unobs = 0;
             if (0 < NUnobserved)
             {
-                varlist = VariableList;
-                meanvalue = OriginalMeans;
                 do
                 {
-                    numobs = NObserved;
-                    row = varlist[numobs + unobs];
+                    row = VariableList[NObserved + unobs];
                     sumprod = 0.0;
                     col = 0;
-                    col2 = numobs;
-                    if (0 < col2)
+                    if (0 < NObserved)
                     {
-                        colindex = NVariables * row;
-                        productynb = SweptMatrix;
-                        double[] deviationy = DeviationScores;
+                        rowstart = NVariables * row;
                         do
                         {
-                            dopoint = varlist[col];
-                            sumprod = (productynb[colindex + dopoint]
-                               * deviationy[dopoint]) + sumprod;
+                            observed = VariableList[col];
+                            sumprod = (SweptMatrix[rowstart + observed]
+                               * DeviationScores[observed]) + sumprod;
                             col = col + 1;
                         }
-                        while (col < col2);
+                        while (col < NObserved);
                     }
                     //
                     // Compute the unobserved missing variables
                     // and 'Impute' them
                     //
-                    valueval = meanvalue[row] + sumprod;
-                    x[row] = valueval;
+                    x[row] = OriginalMeans[row] + sumprod;
                     unobs = unobs + 1;
                 }
                 while (unobs < NUnobserved);
             }
-            return iscomplete;
+            return skipped;
         }
         /// <summary>
         /// eps sets the near-singular pivot threshold used by later sweeps; it defaults to 1e-15.
