@@ -138,12 +138,10 @@ internal unsafe partial class Module1
     {
         int k, k1;
         double M, N, apr, xp, xk, xl, p, xn;
-        double apr_r;
         const int maxital = 1000;
         double vf, vl, vz;
         double wf, wl, wz;
         double zz;
-        double chx;
 
         if (x <= 0.0) { return 0.0; }
 
@@ -159,8 +157,7 @@ internal unsafe partial class Module1
         // vf is the Poisson weight at k, vl the central upper tail at 2k + df, and vz the gamma
         // density term used to step vl between neighbouring degrees of freedom.
         vf = Math.Exp(Math.Log(xl) * p - xl - algamm(k + 1d)); wf = vf;
-        chx = chi(x, 2 * k + N);
-        vl = chx; wl = vl;
+        vl = chi(x, 2 * k + N); wl = vl;
         xn = 0.5 * N + p;
         vz = Math.Exp(Math.Log(xp) * xn - xp - algamm(xn + 1)); wz = vz;
         k1 = k;
@@ -203,8 +200,7 @@ internal unsafe partial class Module1
             } while (k < k1);
         }
 
-        apr_r = apr;
-        return apr_r;
+        return apr;
     }
 
     internal static double chinRightTail(double x, double df, double lambda)
@@ -341,7 +337,7 @@ internal unsafe partial class Module1
 
         // A nonzero ind marks the trial as failed, so its value is treated as worse than any
         // other.
-        if (ind != 0) { *fc = System.Double.MaxValue; }
+        if (ind != 0) { *fc = double.MaxValue; }
 
         extend = true;
         if (!(a[3] < 0.0))
@@ -453,7 +449,7 @@ internal unsafe partial class Module1
         {
             *low = 3;
         }
-        if (a[3 - 1] >= 0.0 && f[3 - 1] <= f[*low])
+        if (a[2] >= 0.0 && f[2] <= f[*low])
         {
             *low = 2;
         }
@@ -586,7 +582,7 @@ internal unsafe partial class Module1
         free(ptrack->inverse);
         free(ptrack->position);
         free(ptrack->direction);
-        free((void*)ptrack);
+        free(ptrack);
     }
 
     internal static void permute_map_finish(permute_track* ptrack)
