@@ -34,7 +34,7 @@ namespace ZenvoNix
             m_none_left_over = true;
             m_leftover = 0.0;
 
-            mersenne.init_genrand((uint) 4357);
+            mersenne.init_genrand(4357);
         }
 
         private static void CopyDoubleArray(double[] dest, double[] source, int n) {
